@@ -15,4 +15,8 @@ fi
 rm -rf www && cp -r "$www" www && cd www
 pkill -f 'openssl s_server -WWW -accept 443' || true
 nohup openssl s_server -WWW -accept 443 -cert ../cert.pem -key ../key.pem -quiet >/dev/null 2>&1 &
-until openssl s_client -connect ebs.example:443 </dev/null >/dev/null 2>&1; do sleep 0.2; done
+for try in $(seq 50); do
+  openssl s_client -connect ebs.example:443 </dev/null >/dev/null 2>&1 && exit 0
+  sleep 0.2
+done
+exit 1
