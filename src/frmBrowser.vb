@@ -19,8 +19,9 @@ Public Class frmBrowser
     Private Sub frmBrowser_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         'Fetched as Worker fetches the control file, with the HTML tags stripped out
         Try
-            Dim page As String = New WebClient().DownloadString(msgPage)
-            lblMessage.Text = WebUtility.HtmlDecode(Regex.Replace(page, "<[^>]*>", "")).Trim()
+            Using client As New WebClient
+                lblMessage.Text = WebUtility.HtmlDecode(Regex.Replace(client.DownloadString(msgPage), "<[^>]*>", "")).Trim()
+            End Using
         Catch ex As Exception
             lblMessage.Text = "The emergency message could not be loaded."
         End Try

@@ -115,13 +115,13 @@ Public Class WorkerTests
 
     <Fact>
     Public Sub DisplayTestMessagesOnlyForAStoredDtmOf1()
-        Dim key = settings()
-        Assert.False(displayTestMessages())
-        key.SetValue("dtm", 2)
-        Assert.False(displayTestMessages())
-        key.SetValue("dtm", 1)
-        Assert.True(displayTestMessages())
-        key.Dispose()
+        Using key = settings()
+            Assert.False(displayTestMessages())
+            key.SetValue("dtm", 2)
+            Assert.False(displayTestMessages())
+            key.SetValue("dtm", 1)
+            Assert.True(displayTestMessages())
+        End Using
     End Sub
 
     <Fact>
