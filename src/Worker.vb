@@ -139,8 +139,17 @@ Module Worker
         msgComing = checkForMessage()
 
         msg = "Checking in. "
-        ' Field 4 must be a whole number that fits a UInt32, or the conversion throws.
-        msgID = CInt(controlArray(4))
+        ' Field 4 must be a whole number from 0 to Integer.MaxValue; a control file without one is
+        ' not in the correct format either, and the poll ends as above.
+        Try
+            msgID = CInt(controlArray(4))
+        Catch ex As Exception
+            msg = "Message control file not in correct format!" & vbCrLf
+            If logItAll Then
+                logIt(msg, 101, 2)
+            End If
+            Exit Function
+        End Try
         bReadSuccess = regBoss.ReadValue(regBoss.HKeyCurrentUser, myBaseRegKey, "id", bVal)
 
         If bReadSuccess Then

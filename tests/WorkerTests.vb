@@ -129,6 +129,8 @@ Public Class WorkerTests
         settings().Dispose()
         Assert.Null(poll("EMSG:N:Y:20261231:1003"))
         Assert.Null(poll("<html>EMSG:Y:Y:20261231:1003"))
+        Assert.Null(poll("EMSG:Y:Y"))
+        Assert.Null(poll("EMSG:Y:Y:20261231:none"))
         Assert.Null(poll("EMSG:Y:X:20261231:1003"))
         Assert.Null(storedId())
     End Sub
