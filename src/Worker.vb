@@ -193,6 +193,7 @@ Module Worker
                     test.ShowDialog()
                     regBoss.WriteValue(regBoss.HKeyCurrentUser, myBaseRegKey, "id", msgID)
                 End If
+                test.Dispose()
             Else
                 msg = msg & "Emergency message status is set to disabled." & vbCrLf
             End If
