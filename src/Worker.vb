@@ -15,7 +15,7 @@ Module Worker
     Private myHTMLString As String 'Web page as string, gets split by delimiters also
     Public Const msgPage As String = "https://ebs.example/ebs/emsg.htm" 'URL we want to download
 
-    Private crtlWebsite As String = "https://ebs.example/ebs/emsgctrl.htm" 'same as msgPage, but length differences
+    Private ctrlWebsite As String = "https://ebs.example/ebs/emsgctrl.htm" 'same as msgPage, but length differences
 
     Private controlArray() As String
     Private appPath As String = Application.StartupPath
@@ -93,7 +93,7 @@ Module Worker
 
         'Wrapping inside a try/catch seems to be what we need to do when command line argument is dodgey
         Try
-            myHTML = web.DownloadData(crtlWebsite)
+            myHTML = web.DownloadData(ctrlWebsite)
         Catch ex As Exception
 
             'If we can't download our file
