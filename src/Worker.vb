@@ -176,11 +176,11 @@ Module Worker
             'We've never seen this one before, we want to act on it
             If msgComing Then
                 'We haven't seen this one, hasn't expired, lets check the run mode and the dates
-                Dim test As New frmBrowser
+                Dim browser As New frmBrowser
 
                 If getRunMode() = "Y" Then
                     msg = msg & "Displaying emergency message." & vbCrLf
-                    test.ShowDialog()
+                    browser.ShowDialog()
 
                     'Safe to write the registry value here
                     regBoss.WriteValue(regBoss.HKeyCurrentUser, myBaseRegKey, "id", msgID)
@@ -190,10 +190,10 @@ Module Worker
                 ' other mode no id is stored, so the message is checked again on the next poll.
                 If getRunMode() = "N" And displayTestMessages() Then
                     msg = msg & "Displaying test message." & vbCrLf
-                    test.ShowDialog()
+                    browser.ShowDialog()
                     regBoss.WriteValue(regBoss.HKeyCurrentUser, myBaseRegKey, "id", msgID)
                 End If
-                test.Dispose()
+                browser.Dispose()
             Else
                 msg = msg & "Emergency message status is set to disabled." & vbCrLf
             End If
