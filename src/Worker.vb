@@ -48,35 +48,35 @@ Module Worker
 
     Public Function displayTestMessages() As Boolean
 
-        Dim keyValue As Boolean = False
-        Dim myRegKey As Integer
-        Dim test As Object = New Object
+        Dim bDisplay As Boolean = False
+        Dim dtmValue As Integer
+        Dim bVal As Object = New Object
 
 
         Dim bReadSuccess As Boolean = False
 
 
-        bReadSuccess = regBoss.ReadValue(regBoss.HKeyCurrentUser, myBaseRegKey, "dtm", test)
+        bReadSuccess = regBoss.ReadValue(regBoss.HKeyCurrentUser, myBaseRegKey, "dtm", bVal)
         If bReadSuccess Then
-            myRegKey = test
+            dtmValue = bVal
         Else
-            myRegKey = 0
+            dtmValue = 0
         End If
 
 
         ' Only a stored value of exactly 1 enables test messages; a missing value or any other
         ' value disables them.
-        If myRegKey = 1 Then
-            keyValue = True
+        If dtmValue = 1 Then
+            bDisplay = True
         End If
 
-        If myRegKey <> 0 And myRegKey <> 1 Then
-            keyValue = False
+        If dtmValue <> 0 And dtmValue <> 1 Then
+            bDisplay = False
         End If
 
-        test = Nothing
+        bVal = Nothing
 
-        Return keyValue
+        Return bDisplay
 
     End Function
 
