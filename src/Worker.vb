@@ -97,7 +97,7 @@ Module Worker
         Catch ex As Exception
 
             'If we can't download our file
-            If ex.Message.ToString().Contains("Could not establish trust relationship for the SSL") Then
+            If ex.Message.Contains("Could not establish trust relationship for the SSL") Then
                 msg = "We don't trust the SSL certificate from the Emergency Broadcast server. Please contact the software provider (BRIRAVIO) for an updated SSL certificate."
                 If debugMode Then
                     MsgBox(msg)
@@ -214,8 +214,7 @@ Module Worker
 
     Private Function getRunMode() As String
 
-        Dim temp As String = controlArray(2)
-        Return (Trim(temp))
+        Return Trim(controlArray(2))
 
     End Function
 
